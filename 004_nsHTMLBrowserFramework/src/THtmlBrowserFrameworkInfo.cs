@@ -1,0 +1,83 @@
+namespace nsHTMLBrowserFramework
+{
+    using System;
+    using System.Web;
+    using System.Text;
+    using System.Diagnostics;
+    using nsXMLServer.nsClientFramework;
+
+    internal class THtmlBrowserFrameworkInfo
+    {
+        private string _sClientApplicationName;
+
+        private bool HasClientIP()
+        {
+            return !String.IsNullOrEmpty(ClientIP);
+        }
+
+        private bool HasClientName()
+        {
+            return !String.IsNullOrEmpty(ClientName);
+        }
+
+        private bool HasClientUserName()
+        {
+            return !String.IsNullOrEmpty(ClientUserName);
+        }
+
+        internal THtmlBrowserFrameworkInfo()
+        {
+            _sClientApplicationName = Process.GetCurrentProcess().ProcessName;
+        }
+
+        internal string FrameworkConfigVersion
+        {
+            get;
+            set;
+        }
+
+        internal string ClientIP
+        {
+            get;
+            set;
+        }
+
+        internal string ClientName
+        {
+            get;
+            set;
+        }
+
+        internal string ClientUserName
+        {
+            get;
+            set;
+        }
+
+        internal string ToXml()
+        {
+            StringBuilder sb = new StringBuilder();
+            sb.Append("\t\t\t    <Info>");
+            sb.Append("\t\t\t        <FrameworkName>HTML.Browser.Framework</FrameworkName>");
+            sb.Append("\t\t\t        <FrameworkVersion>4.0.1</FrameworkVersion>");
+            sb.Append("\t\t\t        <FrameworkServicePack>1</FrameworkServicePack>");
+            sb.Append("\t\t\t        <FrameworkConfigVersion>" + FrameworkConfigVersion + "</FrameworkConfigVersion>");
+            sb.Append("\t\t\t        <FrameworkDotNetVersion>4.0.30319</FrameworkDotNetVersion>");
+            sb.Append("\t\t\t        <FrameworkDotNetServicePack>0</FrameworkDotNetServicePack>");
+            if (HasClientIP()) {
+                sb.Append("\t\t\t        <ClientIP>" + HttpUtility.HtmlEncode(ClientIP) + "</ClientIP>");
+            }
+            if (HasClientName()) {
+                sb.Append("\t\t\t        <ClientName>" + HttpUtility.HtmlEncode(ClientName) + "</ClientName>");
+            }
+            if (HasClientUserName()) {
+                sb.Append("\t\t\t        <ClientUserName>" + HttpUtility.HtmlEncode(ClientUserName) + "</ClientUserName>");
+            }
+            if (HasClientUserName()) {
+                sb.Append("\t\t\t        <ClientApplicationName>" + HttpUtility.HtmlEncode(_sClientApplicationName) + "</ClientApplicationName>");
+            }
+            sb.Append("\t\t\t    </Info>");
+            return sb.ToString();
+        }
+    }
+}

@@ -1,0 +1,6 @@
+''' <summary>
+''' Main never creates or shows this form.
+''' </summary>
+Public Class Form1
+
+End Class
