@@ -1,5 +1,5 @@
 using System;
-using XMLServer.Debugger;
+using nsHTMLBrowserFramework.Sourcen;
 using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
@@ -158,7 +158,7 @@ namespace nsHTMLBrowserFramework
             _sbpXS.Text = "XS:" + ACommunication.TotalMilliseconds;
          }
 
-         if (_uiState != THTMLBrowserUIState.uisNormal)
+         if (_uiState != THTMLBrowserUIState.uisOkay)
          {
             // The previous response is closed before being dropped, so at most one response is
             // held open at a time.

@@ -7,7 +7,7 @@ using System.Threading;
 using System.Web;
 using System.Windows.Forms;
 
-using XMLServer.ClientFramework;
+using nsXMLServer.nsClientFramework;
 
 using nsHTMLBrowserFramework.Sourcen;
 using nsHTMLBrowserFramework.nsConfig;

@@ -6,7 +6,7 @@ using System.Windows.Forms;
 using System.Net.Mime;
 using System.Web;
 
-using XMLServer.ClientFramework;
+using nsXMLServer.nsClientFramework;
 using nsHTMLBrowserFramework.nsConfig;
 using nsHTMLBrowserFramework.Sourcen;
 

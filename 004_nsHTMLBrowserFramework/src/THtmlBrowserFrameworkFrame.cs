@@ -2,7 +2,7 @@ using System;
 using System.Security.Permissions;
 using System.Text;
 
-using XMLServer.ClientFramework;
+using nsXMLServer.nsClientFramework;
 
 namespace nsHTMLBrowserFramework {
   /// <summary>

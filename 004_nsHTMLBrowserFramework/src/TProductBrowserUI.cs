@@ -6,7 +6,7 @@ using System.Security.Permissions;
 using System.Xml;
 using System.Windows.Forms;
 
-using XMLServer.ClientFramework;
+using nsXMLServer.nsClientFramework;
 using nsHTMLBrowserFramework.nsConfig;
 
 namespace nsHTMLBrowserFramework {
