@@ -3,7 +3,7 @@ Imports System.Text
 Imports IBrowserCore
 Imports STLBConnectorOnline.STLBOnline
 Imports STLBContracts
-Imports STLBContracts.STLBContracts
+Imports ESTLBError = STLBContracts.STLBContracts.ESTLBError
 
 Public Class STLBOnlineCore
     Implements STLBContractsOnline
@@ -369,7 +369,7 @@ Public Class STLBOnlineCore
             ' A property that is missing or is not a complement gives an empty Kind attribute. The
             ' attribute is still written, with an empty value.
             If TypeOf prop Is SBOComplementProperty Then
-                If CType(prop, SBOComplementProperty).Type = SBOComplementDataAccessType.bidder Then
+                If CType(prop, SBOComplementProperty).Type = SBOComplementPropertyType.bidder Then
                     Return "Bidder"
                 Else
                     Return "Owner"

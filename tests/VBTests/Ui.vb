@@ -36,9 +36,68 @@ Public Module Ui
         Return $"http://127.0.0.1:{port}/page.html"
     End Function
 
+    ''' <summary>Clicks the link of a LinkLabel, as a user would.</summary>
+    Public Sub ClickLink(label As LinkLabel, index As Integer)
+        Dim onLinkClicked = GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        onLinkClicked.Invoke(label, {New LinkLabelLinkClickedEventArgs(label.Links(index))})
+    End Sub
+
+    ''' <summary>Runs a step on each tick of the window's message loop until the step returns True.</summary>
+    Public Function EachTick(stepDone As Func(Of Boolean)) As Timer
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   If stepDone() Then timer.Stop()
+                               End Sub
+        timer.Start()
+        Return timer
+    End Function
+
+    ''' <summary>The first open window whose type name contains the text, or Nothing.</summary>
+    Public Function OpenWindow(typeName As String) As Form
+        Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType.Name.Contains(typeName))
+    End Function
+
     ''' <summary>A right click on a control, as its window would raise it.</summary>
     Public Sub RightClick(control As Control)
         Dim onMouseUp = GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
         onMouseUp.Invoke(control, {New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0)})
     End Sub
 End Module
+
+''' <summary>
+''' Starts the stand-in servers (stubs/ProductServer and stubs/SBOService) for the tests that need
+''' them and stops them after those tests.
+''' </summary>
+Public NotInheritable Class StandInServers
+    Implements IDisposable
+
+    Private ReadOnly _servers As New Dictionary(Of String, Process)
+
+    Public Sub New()
+        Start("ProductServer", "ProductServer.exe")
+        Start("SBOService", "SBOServiceStandIn.exe")
+    End Sub
+
+    Public Sub Start(folder As String, Optional exe As String = "ProductServer.exe")
+        Dim path = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs", folder, "bin/Debug", exe))
+        Dim server = Process.Start(New ProcessStartInfo("mono", $"""{path}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        server.StandardOutput.ReadLine()
+        _servers(folder) = server
+    End Sub
+
+    Public Sub [Stop](folder As String)
+        If Not _servers(folder).HasExited Then _servers(folder).Kill()
+        _servers(folder).WaitForExit()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each folder In _servers.Keys.ToList
+            [Stop](folder)
+        Next
+    End Sub
+End Class
+
+<Xunit.CollectionDefinition("stand-in servers")>
+Public Class StandInServersCollection
+    Implements Xunit.ICollectionFixture(Of StandInServers)
+End Class
