@@ -1,6 +1,6 @@
 // STAND-IN for the Chromium browser control (CefSharp.WinForms), which is a renderer and is not
 // rebuilt here. Plain but usable: it fetches a page over HTTP, shows the page's text and its links,
-// loads a link that is clicked, raises AddressChanged and FrameLoadEnd after each load, and asks
+// loads a link that is clicked, raises FrameLoadEnd after each load, and asks
 // MenuHandler before it shows a context menu on a right click (no handler: a default menu).
 using System;
 using System.Collections.Generic;
@@ -33,16 +33,9 @@ namespace CefSharp
 
     public class FrameLoadEndEventArgs : EventArgs
     {
-        public FrameLoadEndEventArgs(IFrame frame, int httpStatusCode) { Frame = frame; HttpStatusCode = httpStatusCode; }
+        public FrameLoadEndEventArgs(IFrame frame) { Frame = frame; }
         public IFrame Frame { get; }
         public string Url => Frame.Url;
-        public int HttpStatusCode { get; }
-    }
-
-    public class AddressChangedEventArgs : EventArgs
-    {
-        public AddressChangedEventArgs(string address) { Address = address; }
-        public string Address { get; }
     }
 
     public static class Cef
@@ -73,7 +66,6 @@ namespace CefSharp.WinForms
         private readonly LinkLabel _page = new LinkLabel { Dock = DockStyle.Fill, AutoSize = false, Padding = new Padding(8) };
         private string _pending;
 
-        public event EventHandler<AddressChangedEventArgs> AddressChanged;
         public event EventHandler<FrameLoadEndEventArgs> FrameLoadEnd;
 
         public ChromiumWebBrowser(string address)
@@ -107,7 +99,6 @@ namespace CefSharp.WinForms
             string url = _pending;
             if (url == null) return;
             _pending = null;
-            int status = 200;
             string html = "";
             if (url != "about:blank")
             {
@@ -117,13 +108,11 @@ namespace CefSharp.WinForms
                 }
                 catch (WebException ex)
                 {
-                    status = (ex.Response as HttpWebResponse) != null ? (int)((HttpWebResponse)ex.Response).StatusCode : 0;
                     html = ex.Message;
                 }
             }
             Show(new Uri(url), html);
-            AddressChanged?.Invoke(this, new AddressChangedEventArgs(url));
-            FrameLoadEnd?.Invoke(this, new FrameLoadEndEventArgs(new MainFrame { Url = url }, status));
+            FrameLoadEnd?.Invoke(this, new FrameLoadEndEventArgs(new MainFrame { Url = url }));
         }
 
         /// <summary>Shows the page's text, each link as a clickable piece of it.</summary>

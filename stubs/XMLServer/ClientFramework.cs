@@ -169,14 +169,9 @@ namespace nsXMLServer.nsDebugger.nsStartup
 
 namespace nsXMLServer.nsDebugger.nsTypes
 {
-    /// <summary>STAND-IN for the debugger's thread-state hook: it keeps the last state per thread key.</summary>
+    /// <summary>STAND-IN for the debugger's thread-state hook: no debugger watches the states here.</summary>
     public static class TXSDebuggerInternal
     {
-        private static readonly Dictionary<string, string> _states = new Dictionary<string, string>();
-
-        public static void SetThreadState(string AThreadKey, string AState)
-        {
-            lock (_states) _states[AThreadKey] = AState;
-        }
+        public static void SetThreadState(string AThreadKey, string AState) { }
     }
 }
