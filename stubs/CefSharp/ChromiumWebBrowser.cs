@@ -63,7 +63,7 @@ namespace CefSharp.WinForms
             public void AddItem(string label) => Items.Add(label);
         }
 
-        private readonly LinkLabel _page = new LinkLabel { Dock = DockStyle.Fill, AutoSize = false, Padding = new Padding(8) };
+        private readonly LinkLabel _page = new LinkLabel { Dock = DockStyle.Fill, AutoSize = false };
         private string _pending;
 
         public event EventHandler<FrameLoadEndEventArgs> FrameLoadEnd;
@@ -129,7 +129,7 @@ namespace CefSharp.WinForms
                     links.Add(new LinkLabel.Link(text.Length, label.Length, new Uri(baseUri, WebUtility.HtmlDecode(m.Groups[1].Value)).ToString()));
                     text.Append(label);
                 }
-                else if (m.Groups[3].Success) text.Append(Environment.NewLine);
+                else if (m.Groups[3].Success && text.Length > 0) text.Append('\n');
                 else if (!m.Value.StartsWith("<")) text.Append(Regex.Replace(WebUtility.HtmlDecode(m.Value), @"\s+", " "));
             }
             _page.Links.Clear();
