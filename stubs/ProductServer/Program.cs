@@ -128,9 +128,11 @@ namespace ProductServer
             }
             if (action == "Destroy") { Send(ctx, Entry("", "text/plain", "OK")); return; }
 
-            XCData wrapped = XElement.Parse(text.Length > 0 && text.TrimStart().StartsWith("<") ? text : "<x/>").DescendantNodes().OfType<XCData>().FirstOrDefault();
-            if (wrapped != null) text = wrapped.Value;
-            XElement command = text.TrimStart().StartsWith("<") ? XElement.Parse(text).Elements().FirstOrDefault() : null;
+            // A request in the ASP.NET frame mode carries the product's request as CDATA.
+            XElement requestXml = text.TrimStart().StartsWith("<") ? XElement.Parse(text) : null;
+            XCData wrapped = requestXml?.DescendantNodes().OfType<XCData>().FirstOrDefault();
+            if (wrapped != null) requestXml = XElement.Parse(wrapped.Value);
+            XElement command = requestXml?.Elements().FirstOrDefault();
             string commandName = command == null ? "" : command.Name.LocalName;
             XElement requestData = request.Elements("Data").FirstOrDefault(d => (string)d.Attribute("Name") == "RequestData");
             var answer = new XElement("Response",

@@ -39,11 +39,7 @@ Public Class MainTests
     Public Sub UnreachableProductWritesError2()
         _servers.Stop("ProductServer")
         Try
-            Using EachTick(Function()
-                               Dim box = OpenWindow("TfMessageBox")
-                               If box IsNot Nothing Then box.Close()
-                               Return box IsNot Nothing
-                           End Function)
+            Using CloseWindow("TfMessageBox")
                 Assert.Equal("ERROR:2", Run("/d=0", "/f=result.txt", "/log=run.log"))
             End Using
         Finally
@@ -53,11 +49,7 @@ Public Class MainTests
 
     <Fact>
     Public Sub RepeatedParameterWritesNoResult()
-        Using EachTick(Function()
-                           Dim box = OpenWindow("MessageBox")
-                           If box IsNot Nothing Then box.Close()
-                           Return box IsNot Nothing
-                       End Function)
+        Using CloseWindow("MessageBox")
             Assert.Null(Run("/d=0", "/d=1", "/f=result.txt", "/log=run.log"))
         End Using
     End Sub

@@ -65,11 +65,7 @@ Public Class STLBOnlineCoreTests
     Public Sub WrongPasswordFailsInitWithTheServiceMessage()
         Dim core As STLBContracts.STLBContractsOnline = New STLBConnectorOnline.STLBOnlineCore
         core.LoginData("demo", "falsch")
-        Using EachTick(Function()
-                           Dim box = OpenWindow("MessageBox")
-                           If box IsNot Nothing Then box.Close()
-                           Return box IsNot Nothing
-                       End Function)
+        Using CloseWindow("MessageBox")
             Assert.False(core.Init())
         End Using
         Assert.Contains(core.ErrorsList, Function(e) e.Contains("Benutzer oder Passwort ist falsch"))

@@ -57,6 +57,15 @@ Public Module Ui
         Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType.Name.Contains(typeName))
     End Function
 
+    ''' <summary>Closes the first window whose type name contains the text, as soon as it is open.</summary>
+    Public Function CloseWindow(typeName As String) As Timer
+        Return EachTick(Function()
+                            Dim window = OpenWindow(typeName)
+                            If window IsNot Nothing Then window.Close()
+                            Return window IsNot Nothing
+                        End Function)
+    End Function
+
     ''' <summary>A right click on a control, as its window would raise it.</summary>
     Public Sub RightClick(control As Control)
         Dim onMouseUp = GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
