@@ -39,6 +39,7 @@ namespace nsHTMLBrowserFramework
         process.StartInfo.CreateNoWindow = false;
         process.StartInfo.UseShellExecute = true; 
         process.Start(); 
+        process.Dispose();
         }
 
         //-----------------------------------------------------
@@ -107,6 +108,7 @@ namespace nsHTMLBrowserFramework
 
                 if (DownloadFile(AUrl, ref lsTempFileName))
                     System.IO.File.Copy(lsTempFileName, lsdSaveDialog.FileName, true);
+                System.IO.File.Delete(lsTempFileName);
             }
             else
                 System.IO.File.Copy(File.FullName, lsdSaveDialog.FileName, true);

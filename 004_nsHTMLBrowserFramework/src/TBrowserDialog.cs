@@ -24,6 +24,8 @@ namespace nsHTMLBrowserFramework
       private const String SR_EXTERNPOST  = "EXTERNPOST";
       [System.Runtime.InteropServices.DllImport("user32.dll")]
       internal static extern bool PostMessage(IntPtr hWnd, [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U4)] int Msg, IntPtr wParam, IntPtr lParam);
+      [System.Runtime.InteropServices.DllImport("user32.dll")]
+      private static extern bool DestroyIcon(IntPtr hIcon);
       #endregion
 
       /// <summary>
@@ -530,9 +532,13 @@ namespace nsHTMLBrowserFramework
             System.IO.FileInfo fi = new FileInfo(sFilePath);
             if (fi.Extension.ToUpper() == ".BMP")
             {
-               Bitmap b  = new Bitmap(sFilePath);
-               IntPtr iH = b.GetHicon();
-               this.Icon = Icon.FromHandle(iH);
+               // The icon keeps its own copy, so the bitmap (and its file) and the handle are released.
+               using (Bitmap b = new Bitmap(sFilePath))
+               {
+                  IntPtr iH = b.GetHicon();
+                  this.Icon = (Icon)Icon.FromHandle(iH).Clone();
+                  DestroyIcon(iH);
+               }
             }
             else if (fi.Extension.ToUpper() == ".ICO")
             {

@@ -33,7 +33,7 @@ namespace nsHTMLBrowserFramework
         private string RequestASPNET_ProcessRequest(string ARequest)
         {
             StringBuilder sb = new StringBuilder();
-            sb.Append("<EVBEVIKWebRequestASPNET Version=\"1.0\"><ProcessRequest><![CDATA[" + ARequest + "]]></ProcessRequest></EVBEVIKWebRequestASPNET>");
+            sb.Append("<EVBEVIKWebRequestASPNET Version=\"1.0\"><ProcessRequest><![CDATA[" + ARequest.Replace("]]>", "]]]]><![CDATA[>") + "]]></ProcessRequest></EVBEVIKWebRequestASPNET>");
             return sb.ToString();
         }
 
@@ -166,6 +166,10 @@ namespace nsHTMLBrowserFramework
             }
             catch (System.Exception ex)
             {
+                if (_xsClient != null) {
+                    _xsClient.Disconnect();
+                    _xsClient = null;
+                }
                 _lLog.WriteEntry("Fehler [" + ex.ToString() + "] beim Connect zum Server [" + _sUrl + "]", TLogState.uilFailure);
                 throw ex;
             }

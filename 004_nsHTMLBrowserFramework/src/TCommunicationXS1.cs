@@ -298,6 +298,9 @@ namespace nsHTMLBrowserFramework
         }
         if( _gSessionId == Guid.Empty )
         {
+          // Released, so that a later call connects and logs in again.
+          _xsClient.Disconnect();
+          _xsClient = null;
           throw new System.Exception( "Login an Server ist 3x fehlgeschlagen." );
         }
       }

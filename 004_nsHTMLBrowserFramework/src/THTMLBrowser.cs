@@ -109,12 +109,13 @@ namespace nsHTMLBrowserFramework
         {
             if (_uiCnf.LoginI == null && _uiCnf.LoginK == null && _uiCnf.LoginN == null && _uiCnf.LoginP == null) {
                 /* Login-Informationen noch nicht vorhanden, UserDialog anzeigen */
-                TLoginDialog uiUserDlg = new TLoginDialog();
-                if (uiUserDlg.ShowDialog() != System.Windows.Forms.DialogResult.OK) {
-                    throw new System.Exception("Keine Login-Information vorhanden");
+                using (TLoginDialog uiUserDlg = new TLoginDialog()) {
+                    if (uiUserDlg.ShowDialog() != System.Windows.Forms.DialogResult.OK) {
+                        throw new System.Exception("Keine Login-Information vorhanden");
+                    }
+                    AUsername = uiUserDlg.tbUser.Text;
+                    AUserpwd  = uiUserDlg.tbPwd.Text;
                 }
-                AUsername = uiUserDlg.tbUser.Text;
-                AUserpwd  = uiUserDlg.tbPwd.Text;
             } else {
                 AUsername = DecryptData(_uiCnf.LoginN, _uiCnf.LoginK, _uiCnf.LoginI);
                 AUserpwd  = DecryptData(_uiCnf.LoginP, _uiCnf.LoginK, _uiCnf.LoginI);
@@ -138,6 +139,7 @@ namespace nsHTMLBrowserFramework
                 _uiCnf.WriteFensterDataToUserRegistry();
             } finally {
                 AUIExplorer.Close();
+                AUIExplorer.Dispose();
                 AUIExplorer = null;
             }
         }
@@ -357,6 +359,8 @@ namespace nsHTMLBrowserFramework
             }
             catch (System.Exception ex)
             {
+                // A failed connection is dropped, so a later Connect tries again.
+                _uiComm = null;
                 _lLog.WriteEntry("Open Fehler [" + ex.ToString() + "]", TLogState.uilFailure);
                 throw ex;
             }

@@ -88,12 +88,10 @@ namespace nsHTMLBrowserFramework {
         try {
           if (_hbBrowser != null)
             _hbBrowser.Disconnect();
-
-          // Cleared even after a failed disconnect is impossible here: an exception in Disconnect
-          // skips this line and is swallowed below, so the instance stays set.
-          _hbBrowser = null;
         }
         finally {
+          // Cleared even after a failed disconnect, so a later Connect is not blocked.
+          _hbBrowser = null;
           CodeAccessPermission.RevertAssert();
         }
       }
@@ -145,6 +143,9 @@ namespace nsHTMLBrowserFramework {
       permSet.Assert();
 
       try {
+        // Removed first, so the static resolver stays registered once however many instances and
+        // settings objects are created.
+        AppDomain.CurrentDomain.AssemblyResolve -= new ResolveEventHandler(CurrentDomain_AssemblyResolve);
         AppDomain.CurrentDomain.AssemblyResolve += new ResolveEventHandler(CurrentDomain_AssemblyResolve);
 
         AppDomain.CurrentDomain.DomainUnload += new EventHandler(CurrentDomain_DomainUnload);
@@ -184,8 +185,8 @@ namespace nsHTMLBrowserFramework {
         }
       }
       catch (Exception e) {
-        // Exceptions here leave _hbBrowser set if they occur after construction, which blocks a
-        // later Connect on this instance.
+        // A browser that failed after construction is dropped, so a later Connect can try again.
+        _hbBrowser = null;
         throw new THTMLBrowserUIException("Fehler beim herstellen der Verbindung zu dem gewählten Produkt", e);
       }
 

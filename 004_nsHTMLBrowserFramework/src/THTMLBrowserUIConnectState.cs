@@ -285,6 +285,7 @@ namespace nsHTMLBrowserFramework
             return;
           }
 
+          _sClientIP = String.Empty;
           foreach (System.Net.IPAddress lAddress in lHostEntry.AddressList)
           {
             if (_sClientIP.Length > 0)
@@ -347,10 +348,11 @@ namespace nsHTMLBrowserFramework
         }
 
         TXSDebuggerInternal.SetThreadState(@"XS\THREAD\EVBEVIKCommunicationXS\*", "InitServerConnection.End");
-        // The client stays connected here even though login failed, so a later
-        // InitServerConnection call returns at once.
+        // After a failed login the client is released, so a later call connects and logs in again.
         if (_gSessionId == Guid.Empty)
         {
+          _xsClient.Disconnect();
+          _xsClient = null;
           throw new Exception("Login an Server ist 3x fehlgeschlagen.");
         }
       }

@@ -31,6 +31,7 @@ namespace nsHTMLBrowserFramework
       {
         // Registered before THTMLBrowser is built, so assemblies it loads can already be resolved
         // by THTMLBrowserUI.
+        AppDomain.CurrentDomain.AssemblyResolve -= THTMLBrowserUI.CurrentDomain_AssemblyResolve;
         AppDomain.CurrentDomain.AssemblyResolve += THTMLBrowserUI.CurrentDomain_AssemblyResolve;
         _lLog = new TLog();
         _hbBrowser = new THTMLBrowser(this, AProductGuid);

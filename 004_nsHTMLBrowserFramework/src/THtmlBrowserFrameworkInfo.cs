@@ -73,7 +73,7 @@ namespace nsHTMLBrowserFramework
             if (HasClientUserName()) {
                 sb.Append("\t\t\t        <ClientUserName>" + HttpUtility.HtmlEncode(ClientUserName) + "</ClientUserName>");
             }
-            if (HasClientUserName()) {
+            if (!String.IsNullOrEmpty(_sClientApplicationName)) {
                 sb.Append("\t\t\t        <ClientApplicationName>" + HttpUtility.HtmlEncode(_sClientApplicationName) + "</ClientApplicationName>");
             }
             sb.Append("\t\t\t    </Info>");

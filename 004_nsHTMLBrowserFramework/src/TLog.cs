@@ -59,7 +59,7 @@ namespace nsHTMLBrowserFramework
         public void WriteLastWebPage(MemoryStream AStream)
         {
             try {
-                FileStream fsStream = File.OpenWrite(LastWebPageFile);
+                FileStream fsStream = File.Create(LastWebPageFile);
                 try {
                     AStream.WriteTo(fsStream);
                 }

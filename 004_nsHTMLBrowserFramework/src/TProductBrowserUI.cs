@@ -164,6 +164,7 @@ namespace nsHTMLBrowserFramework {
       {
         // Uses the same resolver as THTMLBrowserUI so that dependent assemblies are found in the
         // installation folder.
+        AppDomain.CurrentDomain.AssemblyResolve -= new ResolveEventHandler(THTMLBrowserUI.CurrentDomain_AssemblyResolve);
         AppDomain.CurrentDomain.AssemblyResolve += new ResolveEventHandler(THTMLBrowserUI.CurrentDomain_AssemblyResolve);
         _lLog = new TLog();
       }

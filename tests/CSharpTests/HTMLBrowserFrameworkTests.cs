@@ -82,7 +82,11 @@ namespace CSharpTests
             Assert.Throws<THTMLBrowserUIException>(() => new THTMLBrowserUIExt().Connect(Guid.NewGuid().ToString()));
 
             new THTMLBrowserUISettings(ProductServer.BT).SetLoginInformation("demo", "wrong");
-            Assert.Throws<THTMLBrowserUIException>(() => new THTMLBrowserUIExt().Connect(ProductServer.BT));
+            var ui = new THTMLBrowserUIExt();
+            Assert.Throws<THTMLBrowserUIException>(() => ui.Connect(ProductServer.BT));
+            new THTMLBrowserUISettings(ProductServer.BT).SetLoginInformation("demo", "demo123");
+            ui.Connect(ProductServer.BT);
+            ui.Disconnect();
 
             string guid = Guid.NewGuid().ToString();
             string key = @"SOFTWARE\HTML.Browser.Framework\Products\" + guid;
