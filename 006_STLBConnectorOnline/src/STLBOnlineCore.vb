@@ -33,9 +33,11 @@ Public Class STLBOnlineCore
 
     Private Sub OnGetData(sender As Object, e As EventArgs)
         Try
-            ' The error state is reset for each data delivery, so LastError reflects only the
-            ' latest export.
+            ' The error state, data and result are reset for each data delivery, so LastError and
+            ' the result reflect only the latest export.
             _lastError = 0
+            _resultSTLBData = Nothing
+            _result = String.Empty
             _resultSTLBData = _STLBService.GetData(_sessionID)
             PrintDataInToDebugWindow()
             ' Each step catches its own errors. A partial failure still returns whatever XML was
@@ -139,14 +141,16 @@ Public Class STLBOnlineCore
             ' without it this would be Nothing, the Add below would throw, and the export would be
             ' flagged as failed with no items.
             Dim boQItemList As XElement = (From e As XElement In xDoc.Descendants Where e.Name.LocalName = "Itemlist").FirstOrDefault
+            Dim itemNr As Integer = 0
             For Each grp In _resultSTLBData.Groups
+                itemNr += 1
                 ' XElement drops Nothing content, so a helper that catches its own exception and
                 ' returns Nothing leaves out only its element and the item is still added. The
                 ' iterator helpers catch inside the loop, so a failure keeps the elements already
                 ' yielded and skips the rest.
                 Dim itm = New XElement(_xNS + "Item",
-                    New XAttribute("ID", "ID000001"),
-                    New XAttribute("RNoPart", "1"),
+                    New XAttribute("ID", "ID" & itemNr.ToString("000000")),
+                    New XAttribute("RNoPart", itemNr.ToString),
                     New XElement(_xNS + "Qty", "0.000"),
                     New XElement(_xNS + "QU", grp.Unit),
                     GetItemCtlgAssign(grp),
@@ -256,7 +260,7 @@ Public Class STLBOnlineCore
                 )
         Catch ex As Exception
             AddErrorToList(ex)
-            _lastError = 0
+            _lastError = ESTLBError.CouldNotExportData
             Return Nothing
         End Try
     End Function
@@ -289,7 +293,7 @@ Public Class STLBOnlineCore
             Next
         Catch ex As Exception
             AddErrorToList(ex)
-            _lastError = 0
+            _lastError = ESTLBError.CouldNotExportData
         End Try
     End Function
 
@@ -685,9 +689,12 @@ Public Class STLBOnlineCore
             If _STLBService Is Nothing Then
                 Return
             End If
-            _STLBService.EndSession(_sessionID)
-            _STLBService.Dispose()
-            _STLBService = Nothing
+            Try
+                _STLBService.EndSession(_sessionID)
+            Finally
+                _STLBService.Dispose()
+                _STLBService = Nothing
+            End Try
         Catch ex As Exception
             AddErrorToList(ex)
         End Try

@@ -41,7 +41,7 @@ Public Class STLBOnlineCoreTests
         Dim gaeb = XDocument.Parse(xml)
         Assert.Equal(Now.ToString("yyyy-MM-dd"), gaeb.Root.Element(G + "GAEBInfo").Element(G + "Date").Value)
         Dim items = gaeb.Descendants(G + "Item").ToList
-        Assert.Equal(2, items.Count)
+        Assert.Equal({"ID000001|1", "ID000002|2"}, items.Select(Function(i) i.Attribute("ID").Value & "|" & i.Attribute("RNoPart").Value))
         Dim first = items(0)
         Assert.Equal({"idDIN276_1981", "idDIN276_1993", "idDIN276_2006", "idDIN276_2008"}, first.Elements(G + "CtlgAssign").Select(Function(c) c.Element(G + "CtlgID").Value))
         Assert.Equal("012", first.Descendants(G + "WCtg").Single.Value)
