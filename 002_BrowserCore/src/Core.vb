@@ -18,6 +18,10 @@ Public Class Core
     ''' </summary>
     Private _allowCtxMenu As Boolean = True
     ''' <summary>
+    ''' Cores created and not yet disposed; the engine is shut down with the last of them.
+    ''' </summary>
+    Private Shared _openCores As Integer
+    ''' <summary>
     ''' Public Property that allows or restricts context menu
     ''' </summary>
     Public Property AllowContextMenu() As Boolean Implements ICore.AllowContextMenu
@@ -43,7 +47,7 @@ Public Class Core
     End Sub
 
     Public Sub New()
-
+        Threading.Interlocked.Increment(_openCores)
         Try
             Me._browser = New ChromiumWebBrowser("about:blank")
             Me._browser.Dock = DockStyle.Fill
@@ -74,7 +78,7 @@ Public Class Core
                 Cursor.Current = Cursors.WaitCursor
                 _browser.Load(value)
             Catch ex As Exception
-
+                Throw
             Finally
                 ' Runs even when Load throws, so the wait cursor lasts only for the Load call
                 ' itself.
@@ -95,9 +99,9 @@ Public Class Core
                     If _browser IsNot Nothing Then
                         _browser.Dispose()
                     End If
-                    ' Shuts down the engine for the whole process, so it runs only after this
-                    ' browser is disposed.
-                    Cef.Shutdown()
+                    ' Shuts down the engine for the whole process, so it runs only after the
+                    ' last open core's browser is disposed.
+                    If Threading.Interlocked.Decrement(_openCores) = 0 Then Cef.Shutdown()
                 Catch ex As Exception
                 End Try
             End If
