@@ -198,6 +198,7 @@ namespace nsEVBEVIK.nsRedirect {
             dlg.Cmd = ACmd;
             dlg.Msg = AMessage;
             dlg.ShowDialog();
+            dlg.Dispose();
         }
 
         public TDBDUIRedirect() {
