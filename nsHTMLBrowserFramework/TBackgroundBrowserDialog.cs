@@ -184,7 +184,7 @@ namespace nsHTMLBrowserFramework
                                           e.Cancel = true;
                                           break;
 
-                case TARGET_EXTERNPOST  : TBrowserDialog.PostMessage(_bdParentDialog.Handle, 1027, new IntPtr(0), new IntPtr(0));
+                case TARGET_EXTERNPOST  : TBrowserDialog.PostMessage(_bdParentDialog.Handle, TBrowserDialog.WM_EXTERNPOST, new IntPtr(0), new IntPtr(0));
                                           break;
             }
         }

@@ -112,7 +112,7 @@ namespace nsHTMLBrowserFramework {
       // "<CommonProgramFiles>\HTML.Browser.Framework\4.0.1\Foo.dll".
       try {
         String[] assemblyReferenceString = args.Name.Split(',');
-        String installationFolder =  Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles) + @"\HTML.Browser.Framework\" + THTMLBrowserUIInfo.FrameworkVersion + @"\";
+        String installationFolder =  Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles) + @"\" + THTMLBrowserUIInfo.FrameworkName + @"\" + THTMLBrowserUIInfo.FrameworkVersion + @"\";
         String assemblyFileName = installationFolder + assemblyReferenceString[0].Trim() + ".dll";
 
         Assembly assembly = Assembly.LoadFile(assemblyFileName);

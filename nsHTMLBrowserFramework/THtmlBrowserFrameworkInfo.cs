@@ -58,12 +58,12 @@ namespace nsHTMLBrowserFramework
         {
             StringBuilder sb = new StringBuilder();
             sb.Append("\t\t\t    <Info>");
-            sb.Append("\t\t\t        <FrameworkName>HTML.Browser.Framework</FrameworkName>");
-            sb.Append("\t\t\t        <FrameworkVersion>4.0.1</FrameworkVersion>");
-            sb.Append("\t\t\t        <FrameworkServicePack>1</FrameworkServicePack>");
+            sb.Append("\t\t\t        <FrameworkName>" + THTMLBrowserUIInfo.FrameworkName + "</FrameworkName>");
+            sb.Append("\t\t\t        <FrameworkVersion>" + THTMLBrowserUIInfo.FrameworkVersion + "</FrameworkVersion>");
+            sb.Append("\t\t\t        <FrameworkServicePack>" + THTMLBrowserUIInfo.FrameworkServicePack + "</FrameworkServicePack>");
             sb.Append("\t\t\t        <FrameworkConfigVersion>" + FrameworkConfigVersion + "</FrameworkConfigVersion>");
-            sb.Append("\t\t\t        <FrameworkDotNetVersion>4.0.30319</FrameworkDotNetVersion>");
-            sb.Append("\t\t\t        <FrameworkDotNetServicePack>0</FrameworkDotNetServicePack>");
+            sb.Append("\t\t\t        <FrameworkDotNetVersion>" + THTMLBrowserUIInfo.RequiredDotNetRuntimeVersion + "</FrameworkDotNetVersion>");
+            sb.Append("\t\t\t        <FrameworkDotNetServicePack>" + THTMLBrowserUIInfo.RequiredDotNetRuntimeServicePack + "</FrameworkDotNetServicePack>");
             if (HasClientIP()) {
                 sb.Append("\t\t\t        <ClientIP>" + HttpUtility.HtmlEncode(ClientIP) + "</ClientIP>");
             }

@@ -13,9 +13,9 @@ namespace nsHTMLBrowserFramework
         public TLog()
         {
             String logDir = Environment.GetFolderPath(System.Environment.SpecialFolder.CommonProgramFiles);
-            LogFile = logDir + "\\HTML.Browser.Framework\\4.0.1\\" + LogFile;
-            CommunicationFile = logDir + "\\HTML.Browser.Framework\\4.0.1\\" + CommunicationFile;
-            LastWebPageFile = logDir + "\\HTML.Browser.Framework\\4.0.1\\" + LastWebPageFile;
+            LogFile = logDir + "\\" + THTMLBrowserUIInfo.FrameworkName + "\\" + THTMLBrowserUIInfo.FrameworkVersion + "\\" + LogFile;
+            CommunicationFile = logDir + "\\" + THTMLBrowserUIInfo.FrameworkName + "\\" + THTMLBrowserUIInfo.FrameworkVersion + "\\" + CommunicationFile;
+            LastWebPageFile = logDir + "\\" + THTMLBrowserUIInfo.FrameworkName + "\\" + THTMLBrowserUIInfo.FrameworkVersion + "\\" + LastWebPageFile;
         }
 
         public void WriteCommMessage(bool ASendComm, string AId, string[] AMessages)
