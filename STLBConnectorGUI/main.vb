@@ -145,7 +145,7 @@ Public Module Main
                 Loop Until iSTLB.LastError = 1
             Else
                 ' If Init fails, no result file is written; only online errors get logged.
-                Dim iOnline = (TryCast(iSTLB, STLBContracts.STLBContractsOnline))
+                Dim iOnline = TryCast(iSTLB, STLBContracts.STLBContractsOnline)
                 If iOnline IsNot Nothing AndAlso iOnline.ErrorsList.Count > 0 Then
                     LogMsg("STLBOnline hat Fehler zurückgegeben.")
                     For Each edesc As String In iOnline.ErrorsList

@@ -168,11 +168,10 @@ Public Class STLBOnlineCore
 
     Private Function GetItemDescription(grp As SBOGroup) As XElement
         Try
-            Dim description = New XElement(_xNS + "Description",
+            Return New XElement(_xNS + "Description",
                 GetItemDescriptionSTLBBau(grp),
                 GetItemDescriptionCompleteText(grp)
             )
-            Return description
         Catch ex As Exception
             AddErrorToList(ex)
             _lastError = ESTLBError.CouldNotExportData
@@ -618,8 +617,7 @@ Public Class STLBOnlineCore
         Try
             ' An empty string is returned both when the browser fails to start and when the dialog
             ' ends with anything other than OK.
-            Dim ret As Boolean = InitBrowser()
-            If Not ret Then
+            If Not InitBrowser() Then
                 Return String.Empty
             End If
 

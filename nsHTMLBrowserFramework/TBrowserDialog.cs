@@ -560,7 +560,7 @@ namespace nsHTMLBrowserFramework
       private FormWindowState  GetWindowState()
       {
          // Anything other than MAXIMIZED or MINIMIZED, in any letter case, restores as Normal.
-         switch ((String) _uiCnf.FensterStatus.ToUpper())
+         switch (_uiCnf.FensterStatus.ToUpper())
          {
              case "MAXIMIZED" : return FormWindowState.Maximized  ;
              case "MINIMIZED" : return FormWindowState.Minimized  ;
@@ -726,7 +726,7 @@ namespace nsHTMLBrowserFramework
          else
          {
             _uiState = _uiComm.ExecuteXML(
-               (Encoding)null,
+               null,
                AGetParamRequest,
                "", 
                false,

@@ -56,9 +56,7 @@ namespace nsHTMLBrowserFramework
             }
             try 
             {
-               FileVersionInfo fileVersion = 
-                  FileVersionInfo.GetVersionInfo((String) uiWebBrowser.GetValue(""));
-               return fileVersion;
+               return FileVersionInfo.GetVersionInfo((String) uiWebBrowser.GetValue(""));
             }
             finally 
             {

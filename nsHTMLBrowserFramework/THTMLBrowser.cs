@@ -192,10 +192,7 @@ namespace nsHTMLBrowserFramework
                 TXSDebuggerInternal.SetThreadState("XS\\THREAD\\EVBEVIKCommunicationXS\\*", "ProcessXML.OpenExplorerWindow");
 
                 AStatusThread.UpdateStatus(170, 70);
-                TXSResponse xsResponseOut = null;
-                TXSResponse xsResponseIn = xsResponse;
-                uisRes = ProcessXMLBrowser(AStatusThread, xsResponseIn, out xsResponseOut);
-                xsResponse = xsResponseOut;
+                uisRes = ProcessXMLBrowser(AStatusThread, xsResponse, out xsResponse);
             }
             if (xsResponse != null) {
                 AResponse = TCommunicationHelper.ReadResponseEntry(xsResponse.DefaultResponse);

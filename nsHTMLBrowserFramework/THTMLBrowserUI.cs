@@ -115,9 +115,7 @@ namespace nsHTMLBrowserFramework {
         String installationFolder =  Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles) + @"\" + THTMLBrowserUIInfo.FrameworkName + @"\" + THTMLBrowserUIInfo.FrameworkVersion + @"\";
         String assemblyFileName = installationFolder + assemblyReferenceString[0].Trim() + ".dll";
 
-        Assembly assembly = Assembly.LoadFile(assemblyFileName);
-
-        return assembly;
+        return Assembly.LoadFile(assemblyFileName);
       }
       catch (Exception) {
         // Returning null lets the runtime continue with its normal failure for unresolved

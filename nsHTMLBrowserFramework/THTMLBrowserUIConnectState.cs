@@ -247,8 +247,7 @@ namespace nsHTMLBrowserFramework
             StreamReader lSrReponse = new StreamReader(lResponse.DefaultResponse.EntryData, lEncoding);
             // The whole reply body must be the session Guid; any other text throws and yields
             // Guid.Empty.
-            Guid lGuid = new Guid(lSrReponse.ReadToEnd());
-            return lGuid;
+            return new Guid(lSrReponse.ReadToEnd());
           }
           finally
           {
