@@ -45,12 +45,12 @@ namespace nsHTMLBrowserFramework
         //-----------------------------------------------------
         private Boolean IsValidNoDownloadExt(String AExtension)
         {
-            String lsValidSQLExts = _cdConfig.ConnectionNoGoDownloadExtensions;
+            String lsNoGoDownloadExts = _cdConfig.ConnectionNoGoDownloadExtensions;
 
-            if (lsValidSQLExts == null)
+            if (lsNoGoDownloadExts == null)
                 return false;
       
-            if (lsValidSQLExts.Length == 0)
+            if (lsNoGoDownloadExts.Length == 0)
                 return false;
 
             if (AExtension == null)
@@ -59,7 +59,7 @@ namespace nsHTMLBrowserFramework
             if (AExtension.Length == 0)
                 return false;
 
-            if (lsValidSQLExts.ToUpper().IndexOf(AExtension.ToUpper()) > -1)
+            if (lsNoGoDownloadExts.ToUpper().IndexOf(AExtension.ToUpper()) > -1)
                 return true;
 
             return false;
