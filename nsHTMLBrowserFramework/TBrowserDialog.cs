@@ -139,9 +139,9 @@ namespace nsHTMLBrowserFramework
 			this.Controls.Add(this._wbeWebBrowser);
 			this.Name = "TBrowserDialog";
 			this.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen;
-			this.Load += new System.EventHandler(this.TDBDUIExplorer_Load);
-			this.VisibleChanged += new System.EventHandler(this.TDBDUIExplorer_VisibleChanged);
-			this.Closing += new System.ComponentModel.CancelEventHandler(this.TDBDUIExplorer_Closing);
+			this.Load += new System.EventHandler(this.TBrowserDialog_Load);
+			this.VisibleChanged += new System.EventHandler(this.TBrowserDialog_VisibleChanged);
+			this.Closing += new System.ComponentModel.CancelEventHandler(this.TBrowserDialog_Closing);
 			((System.ComponentModel.ISupportInitialize)(this._sbpText)).EndInit();
 			((System.ComponentModel.ISupportInitialize)(this._sbpWB)).EndInit();
 			((System.ComponentModel.ISupportInitialize)(this._sbpXS)).EndInit();
@@ -450,7 +450,7 @@ namespace nsHTMLBrowserFramework
 			}
 		}
 
-		private void TDBDUIExplorer_Load(object sender, System.EventArgs e)
+		private void TBrowserDialog_Load(object sender, System.EventArgs e)
 		{
 			_bNavigateToSite = false;
 			_iCloseCounter   = 0;
@@ -464,7 +464,7 @@ namespace nsHTMLBrowserFramework
          this.ReadFensterPositionFromConfig();
 		}
 
-		private void TDBDUIExplorer_VisibleChanged(object sender, System.EventArgs e)
+		private void TBrowserDialog_VisibleChanged(object sender, System.EventArgs e)
 		{
 			if (this.Visible == true)
 			{
@@ -485,7 +485,7 @@ namespace nsHTMLBrowserFramework
 			}
 		}
 
-		private void TDBDUIExplorer_Closing(object sender, System.ComponentModel.CancelEventArgs e)
+		private void TBrowserDialog_Closing(object sender, System.ComponentModel.CancelEventArgs e)
 		{
 			// Cancel is reset here and decided only by the close-query logic below.
 			e.Cancel = false;
